@@ -242,6 +242,8 @@ namespace NorraRa.Sample.DeparturesParts
 			// "_WPQ_gintWaitTime = 5".
 			sbScript.AppendFormat( "_WPQ_gintWaitTime = {0}\n", MarginTime.ToString() );
 			sbScript.AppendFormat( "_WPQ_gstrEkitanURL = \"{0}\"\n", encodeVBScriptString( StationUrl ) );
+			sbScript.AppendFormat( "_WPQ_gstrTimeTable = \"{0}\"\n", encodeVBScriptString( TimeTable ) );
+			sbScript.AppendFormat( "_WPQ_gstrDisplayStyle = \"{0}\"\n", encodeVBScriptString( DisplayStyle ) );
 
 			return( sbScript.ToString() );
 		}
