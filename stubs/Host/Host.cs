@@ -83,16 +83,20 @@ namespace Host
 	// Reports the address the host really listens on.
 	public class Request : SimpleWorkerRequest
 	{
+		private readonly string page;
 		private readonly int port;
 		public readonly ManualResetEvent Done = new ManualResetEvent(false);
 
 		public Request(string page, string query, TextWriter output, int port) : base(page, query, output)
 		{
+			this.page = page;
 			this.port = port;
 		}
 
 		public override string GetServerName() { return "127.0.0.1"; }
 		public override int GetLocalPort() { return port; }
+		public override string GetFilePath() { return "/" + page; }
+		public override string GetPathInfo() { return ""; }
 		public override void EndOfRequest() { Done.Set(); }
 	}
 }
