@@ -47,23 +47,18 @@ Public Class RssReaderTests
     End Function
 
     <Fact>
-    Public Sub FeedListShowsMaxItemsRowsWithBulletsAndNewWindowLinks()
-        Dim part As String = Render("list", "<rss version=""2.0""><channel><title>t</title>" & Items & "</channel></rss>",
-                                    "MaxItems=""4"" NewWindow=""true"" ShowImage=""true""")
+    Public Sub FeedListHonoursMaxItemsNewWindowAndShowImage()
+        Dim feed As String = "<rss version=""2.0""><channel><title>t</title>" & Items & "</channel></rss>"
         Assert.Equal("<table cellpadding=""2"">" &
                      Row("<a href=""http://a.example/1"" target=_new>One</a>", True) &
                      Row("<a href=""https://a.example/2?x=1&amp;y=2"" target=_new>Two &amp; &lt;b&gt;</a>", True) &
-                     Row("Three", True) & Row("Four", True) & "</table>", part)
-    End Sub
-
-    <Fact>
-    Public Sub FeedListWithoutLimitNewWindowOrBulletShowsEveryItemPlainly()
-        Dim part As String = Render("all", "<rss version=""2.0""><channel><title>t</title>" & Items & "</channel></rss>",
-                                    "MaxItems=""0"" NewWindow=""false"" ShowImage=""false""")
+                     Row("Three", True) & Row("Four", True) & "</table>",
+                     Render("list", feed, "MaxItems=""4"" NewWindow=""true"" ShowImage=""true"""))
         Assert.Equal("<table cellpadding=""2"">" &
                      Row("<a href=""http://a.example/1"">One</a>", False) &
                      Row("<a href=""https://a.example/2?x=1&amp;y=2"">Two &amp; &lt;b&gt;</a>", False) &
-                     Row("Three", False) & Row("Four", False) & Row("Five", False) & Row("Six", False) & "</table>", part)
+                     Row("Three", False) & Row("Four", False) & Row("Five", False) & Row("Six", False) & "</table>",
+                     Render("all", feed, "MaxItems=""0"" NewWindow=""false"" ShowImage=""false"""))
     End Sub
 
     <Fact>
