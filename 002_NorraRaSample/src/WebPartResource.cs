@@ -35,20 +35,19 @@ namespace NorraRa.Sample
 
 		public string StyleBlock
 		{
-			// The content is wrapped in HTML comment markers, and "-->" is appended directly after
-			// it. Without a trailing newline in the content, the closing marker ends up on its
-			// last line.
-			get{ return( "<style>\n<!--\n" + strResource + "-->\n</style>\n" ); }
+			// The content is wrapped in HTML comment markers. A newline is added where the content
+			// lacks a trailing one, so the closing marker always stands on a line of its own.
+			get{ return( "<style>\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</style>\n" ); }
 		}
 
 		public string VBScriptBlock
 		{
-			get{ return( "<script language=\"VBScript\">\n<!--\n" + strResource + "-->\n</script>\n" ); }
+			get{ return( "<script language=\"VBScript\">\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</script>\n" ); }
 		}
 
 		public string JavaScriptBlock
 		{
-			get{ return( "<script language=\"JavaScript\">\n<!--\n" + strResource + "-->\n</script>\n" ); }
+			get{ return( "<script language=\"JavaScript\">\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</script>\n" ); }
 		}
 	}
 }

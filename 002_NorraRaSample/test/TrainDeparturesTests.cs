@@ -123,6 +123,11 @@ namespace NorraRa.Sample.Tests
 			Assert.Equal("<style>\n<!--\n' a\nx = 1\ny = 2\n-->\n</style>\n", resource.StyleBlock);
 			Assert.Equal("<script language=\"VBScript\">\n<!--\n' a\nx = 1\ny = 2\n-->\n</script>\n", resource.VBScriptBlock);
 			Assert.Equal("<script language=\"JavaScript\">\n<!--\n' a\nx = 1\ny = 2\n-->\n</script>\n", resource.JavaScriptBlock);
+			File.WriteAllText(file, "x = 1");
+			resource = new WebPartResource(file);
+			Assert.Equal("<style>\n<!--\nx = 1\n-->\n</style>\n", resource.StyleBlock);
+			Assert.Equal("<script language=\"VBScript\">\n<!--\nx = 1\n-->\n</script>\n", resource.VBScriptBlock);
+			Assert.Equal("<script language=\"JavaScript\">\n<!--\nx = 1\n-->\n</script>\n", resource.JavaScriptBlock);
 			File.Delete(file);
 		}
 	}
