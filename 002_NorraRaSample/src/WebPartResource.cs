@@ -33,21 +33,27 @@ namespace NorraRa.Sample
 			get{ return( strResource ); }
 		}
 
+		// The content with a trailing newline, added where it lacks one, so that each block's
+		// closing comment marker stands on a line of its own.
+		private string BlockText
+		{
+			get{ return( strResource.EndsWith( "\n" ) ? strResource : strResource + "\n" ); }
+		}
+
 		public string StyleBlock
 		{
-			// The content is wrapped in HTML comment markers. A newline is added where the content
-			// lacks a trailing one, so the closing marker always stands on a line of its own.
-			get{ return( "<style>\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</style>\n" ); }
+			// The content is wrapped in HTML comment markers.
+			get{ return( "<style>\n<!--\n" + BlockText + "-->\n</style>\n" ); }
 		}
 
 		public string VBScriptBlock
 		{
-			get{ return( "<script language=\"VBScript\">\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</script>\n" ); }
+			get{ return( "<script language=\"VBScript\">\n<!--\n" + BlockText + "-->\n</script>\n" ); }
 		}
 
 		public string JavaScriptBlock
 		{
-			get{ return( "<script language=\"JavaScript\">\n<!--\n" + strResource + ( strResource.EndsWith( "\n" ) ? "" : "\n" ) + "-->\n</script>\n" ); }
+			get{ return( "<script language=\"JavaScript\">\n<!--\n" + BlockText + "-->\n</script>\n" ); }
 		}
 	}
 }
