@@ -13,8 +13,8 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
 
    'Define default values
    Private Const _defaultText As String = "http://www.newsprovider.example/Templates/RssProvider.aspx"
-   Private Const _defaultBool As Boolean = True
-   Private Const _defaultInt As Integer = 10
+   Private Const _defaultNewWindow As Boolean = True
+   Private Const _defaultMaxItems As Integer = 10
    Private Const _defaultImage As Boolean = True
 
    ''' <summary>
@@ -22,8 +22,8 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
    ''' default is not stored.
    ''' </summary>
    Private _text As String = _defaultText
-   Private _bool As Boolean = _defaultBool
-   Private _int As Integer = _defaultInt
+   Private _newWindow As Boolean = _defaultNewWindow
+   Private _maxItems As Integer = _defaultMaxItems
    Private _bolImage As Boolean = _defaultImage
 
    <WebPartStorage(Storage.Shared), _
@@ -63,14 +63,14 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
    <Description("Open link in new Window"), _
    FriendlyName("Open link in new Window"), _
    WebPartStorage(Storage.Shared), _
-   DefaultValue(_defaultBool), _
+   DefaultValue(_defaultNewWindow), _
    Category("Miscellaneous"), _
    Browsable(True)> Public Property NewWindow() As Boolean
        Get
-           Return _bool
+           Return _newWindow
        End Get
        Set(ByVal Value As Boolean)
-           _bool = Value
+           _newWindow = Value
        End Set
    End Property
 
@@ -80,13 +80,13 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
    <Category("Miscellaneous"), Browsable(True), _
    FriendlyName("Max items"), _
    WebPartStorage(Storage.Shared), _
-   DefaultValue(_defaultInt), _
+   DefaultValue(_defaultMaxItems), _
    Description("Max items to show in WebPart")> Public Property MaxItems() As Integer
        Get
-           Return _int
+           Return _maxItems
        End Get
        Set(ByVal Value As Integer)
-           _int = Value
+           _maxItems = Value
        End Set
    End Property
 
@@ -147,7 +147,7 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
                Antall = Antall + 1
                ' This is checked after the row is added, so MaxItems 3 gives three rows. Zero
                ' or a negative value never matches, so every item is shown.
-               If _int = Antall Then
+               If _maxItems = Antall Then
                    Exit For
                End If
            Next Teller
@@ -176,7 +176,7 @@ XmlRoot(Namespace:="garlaVex")> Public Class rssReader
        ' The address is attribute-encoded so that a quote in the feed cannot end the href
        ' value.
        Dim encodedHref As String = HttpUtility.HtmlAttributeEncode(url.AbsoluteUri)
-       If _bool = True Then
+       If _newWindow = True Then
            ' _new is a named window, not _blank, so later links reuse the same second window.
            Return "<a href=""" & encodedHref & """ target=_new>" & encodedText & "</a>"
        End If
