@@ -171,8 +171,7 @@ namespace NorraRa.Sample.DeparturesParts
 		/// </summary>
 		public override ToolPart[] GetToolParts()
 		{
-			// The custom settings panel comes first and is expanded. The string passed to Expand
-			// must match cstrCategory, or a different group opens.
+			// The custom settings panel comes first and is expanded on the properties' category.
 			ToolPart[] toolparts = new ToolPart[3];
 			WebPartToolPart wptoolpart = new WebPartToolPart();
 			CustomPropertyToolPart customtoolpart = new CustomPropertyToolPart();
@@ -183,7 +182,7 @@ namespace NorraRa.Sample.DeparturesParts
 			copyrighttoolpart.WebPartSite = cstrWebPartSite;
 			copyrighttoolpart.WebPartVersion = cstrWebPartVersion;
 
-			customtoolpart.Expand("カスタム Web パーツ設定");
+			customtoolpart.Expand( cstrCategory );
 
 			toolparts[0] = customtoolpart;
 			toolparts[1] = wptoolpart;
