@@ -44,6 +44,8 @@ namespace NorraRa.Sample
 			set { strWebPartVersion = value; }
 		}
 
+		// The about panel only displays values, so there is nothing for ApplyChanges, SyncChanges
+		// or CancelChanges to do.
 		public override void ApplyChanges()
 		{
 		}
@@ -56,10 +58,6 @@ namespace NorraRa.Sample
 		{
 		}
 
-		/// <summary>
-		/// The about panel only displays values, so there is nothing for ApplyChanges, SyncChanges
-		/// or CancelChanges to do.
-		/// </summary>
 		protected override void RenderToolPart( HtmlTextWriter output )
 		{
 			output.Write("<div style=\"font: 90% tahoma, helvetica;\">");
